@@ -140,6 +140,22 @@ Partial Public Class DraneNex
             m_commPort = Value
         End Set
     End Property
+    Public Property LocalIPAddr() As String
+        Get
+            LocalIPAddr = m_LocalIPAddr
+        End Get
+        Set(ByVal Value As String)
+            m_LocalIPAddr = Value
+        End Set
+    End Property
+    Public Property IPPort() As Integer
+        Get
+            IPPort = m_IPPort
+        End Get
+        Set(ByVal Value As Integer)
+            m_IPPort = Value
+        End Set
+    End Property
     Public Property BaudRate() As SerialSettings.BaudRate
         Get
             BaudRate = m_baudRate
@@ -1036,16 +1052,9 @@ Partial Public Class DraneNex
                         Select Case m_PLCFunction
 
                             Case PLCFunctionTypes.DIAGNOSTIC
-                                ' The reply copies queue bytes 2 to 5, the sub-function and data,
-                                ' back to the master.
-                                m_bufOut(nSize) = pc.QueueByteAtPos(2)
-                                nSize += 1
-                                m_bufOut(nSize) = pc.QueueByteAtPos(3)
-                                nSize += 1
-                                m_bufOut(nSize) = pc.QueueByteAtPos(4)
-                                nSize += 1
-                                m_bufOut(nSize) = pc.QueueByteAtPos(5)
-                                nSize += 1
+                                ' The reply echoes the sub-function and data, which
+                                ' ProcessRecievedMsg left in m_bufData, back to the master.
+                                nSize = InsertData(nSize, 4)
 
                             Case PLCFunctionTypes.WRITE_SINGLE
 
@@ -1491,11 +1500,11 @@ Partial Public Class DraneNex
                     Case ProtocolTypes.RTU
                         rxm = UBound(arrMsg, 1) - 2
                     Case ProtocolTypes.ModTCPIP
-                        m += 6
+                        ' The MBAP header is already stripped, so m stays 0 here too.
                         rxm = UBound(arrMsg, 1)
                 End Select
 
-                ' For ASCII and RTU, arrMsg(m + 1) holds the function code. With bit 7 set the
+                ' For every protocol, arrMsg(m + 1) holds the function code. With bit 7 set the
                 ' frame is an exception, reported as 1000 plus the exception code, and Busy stays
                 ' set.
                 If (arrMsg(m + 1) And 128) <> 0 Then
@@ -1514,6 +1523,119 @@ Partial Public Class DraneNex
             FireOutcome(100)
         End Try
     End Sub
+    ''' <summary>
+    ''' Answers one request that HandleSlaveMsg has checked and unframed: arrMsg starts at the
+    ''' station address. Reads and writes the station's tables and queues the reply through
+    ''' SendSlaveReply. Returns False, with no reply queued, for a station that AddPLCAddr never
+    ''' added, a function code it does not serve, or a demo slave past MAX_DEMO_CTR requests.
+    ''' </summary>
+    Private Function ProcessRecievedMsg(ByVal pc As ParCommClient, ByVal arrMsg() As Byte) As Boolean
+        Dim objItem As MemAddrClass = Nothing
+        Dim nIndex As Integer
+        Dim nCount As Integer
+        Dim nPos As Integer = 7
+        Dim bOn As Boolean
+        Dim i As Integer
+        mPlcAddr = arrMsg(0)
+        For Each objMem As MemAddrClass In SlaveMemList
+            If objMem.PLCAddr = mPlcAddr Then objItem = objMem
+        Next
+        If objItem Is Nothing Then Return False
+        Select Case arrMsg(1)
+            Case 1 : m_PLCFunction = PLCFunctionTypes.READ : m_memType = MemTypes.OutputCoils_0
+            Case 2 : m_PLCFunction = PLCFunctionTypes.READ : m_memType = MemTypes.InputCoils_1
+            Case 3 : m_PLCFunction = PLCFunctionTypes.READ : m_memType = MemTypes.HoldingRegisters_4
+            Case 4 : m_PLCFunction = PLCFunctionTypes.READ : m_memType = MemTypes.InputRegisters_3
+            Case 5 : m_PLCFunction = PLCFunctionTypes.WRITE_SINGLE : m_memType = MemTypes.OutputCoils_0
+            Case 6 : m_PLCFunction = PLCFunctionTypes.WRITE_SINGLE : m_memType = MemTypes.HoldingRegisters_4
+            Case 8 : m_PLCFunction = PLCFunctionTypes.DIAGNOSTIC
+            Case 15 : m_PLCFunction = PLCFunctionTypes.WRITE : m_memType = MemTypes.OutputCoils_0
+            Case 16 : m_PLCFunction = PLCFunctionTypes.WRITE : m_memType = MemTypes.HoldingRegisters_4
+            Case Else : Return False
+        End Select
+        If m_Demo = True Then
+            If m_DemoCounter >= MAX_DEMO_CTR Then Return False
+            m_DemoCounter += 1
+        End If
+        If m_PLCFunction = PLCFunctionTypes.DIAGNOSTIC Then
+            Array.Copy(arrMsg, 2, m_bufData, 0, 4)
+            SendSlaveReply(pc, 0)
+            Return True
+        End If
+
+        m_startAddr = DecodeStartAddr(arrMsg(2) * 256 + arrMsg(3))
+        m_dataLength = pConv.Signed16(arrMsg(4) * 256 + arrMsg(5))
+        nIndex = m_startAddr
+        nCount = m_dataLength
+        ' A single write carries its value where the others carry the quantity.
+        If m_PLCFunction = PLCFunctionTypes.WRITE_SINGLE Then
+            nCount = 1
+            nPos = 4
+        End If
+        If m_devType = DeviceTypes.Enron And m_memType = MemTypes.HoldingRegisters_4 Then
+            ' An Enron single write always carries four value bytes, which SendSlaveReply echoes.
+            If nPos = 4 Then Array.Copy(arrMsg, 4, m_bufData, 0, 4)
+            ' Each Enron address holds a 32-bit value in two table slots, high word first.
+            If VerifyEnronDWAddress(nIndex) Then
+                nIndex = ConvertEnronIndex(nIndex)
+                nCount *= 2
+                If m_PLCFunction = PLCFunctionTypes.READ Then m_dataLength = CShort(nCount)
+            End If
+        End If
+        If nIndex < 0 Or nIndex + nCount - 1 > objItem.RegCount Then
+            SendSlaveReply(pc, 2)
+            Return True
+        End If
+
+        Select Case m_PLCFunction
+            Case PLCFunctionTypes.READ
+                If m_memType = MemTypes.OutputCoils_0 Or m_memType = MemTypes.InputCoils_1 Then
+                    ' Coils are packed from bit 0 of the first byte.
+                    mByteCount = CByte((nCount + 7) \ 8)
+                    ReDim mDataByte(mByteCount - 1)
+                    For i = 0 To nCount - 1
+                        If m_memType = MemTypes.OutputCoils_0 Then
+                            bOn = pConv.GetBit(objItem.MemType_0((nIndex + i) \ 8), (nIndex + i) Mod 8) = 1
+                        Else
+                            bOn = pConv.GetBit(objItem.MemType_1((nIndex + i) \ 8), (nIndex + i) Mod 8) = 1
+                        End If
+                        mDataByte(i \ 8) = pConv.SetBit(mDataByte(i \ 8), i Mod 8, bOn)
+                    Next
+                Else
+                    ReDim mData(nCount - 1)
+                    For i = 0 To nCount - 1
+                        If m_memType = MemTypes.InputRegisters_3 Then
+                            mData(i) = objItem.MemType_3(nIndex + i)
+                        Else
+                            mData(i) = objItem.MemType_4(nIndex + i)
+                        End If
+                    Next
+                End If
+            Case Else
+                mByteCount = arrMsg(6)
+                ReDim mData(0)
+                For i = 0 To nCount - 1
+                    If m_memType = MemTypes.OutputCoils_0 Then
+                        If nPos = 4 Then
+                            bOn = arrMsg(4) = 255
+                        Else
+                            bOn = pConv.GetBit(arrMsg(nPos + i \ 8), i Mod 8) = 1
+                        End If
+                        objItem((nIndex + i) \ 8) = pConv.SetBit(objItem((nIndex + i) \ 8), (nIndex + i) Mod 8, bOn)
+                    Else
+                        objItem.MemType_4(nIndex + i) = pConv.GetArrShort(arrMsg, nPos + (2 * i), m_ReverseBytes)
+                    End If
+                Next
+                ' A single write echoes the request's value: 255 turns a coil on.
+                If m_memType = MemTypes.OutputCoils_0 Then
+                    mData(0) = arrMsg(4)
+                Else
+                    mData(0) = pConv.GetArrShort(arrMsg, 4, True)
+                End If
+        End Select
+        SendSlaveReply(pc, 0)
+        Return True
+    End Function
     Private Function VerifyEnronDWAddress(ByVal nStartAddr As Integer) As Boolean
         If nStartAddr >= 5000 And nStartAddr <= 8999 Then Return True
         Return False

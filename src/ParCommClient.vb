@@ -5,6 +5,16 @@ Imports System.Net.Sockets
 Imports System.Threading
 Imports System.IO.Ports
 
+''' <summary>
+''' The link a ParCommClient drives: Telnet connects out to IPAddr, Serial opens the serial port,
+''' and TCP is a socket that AcceptConnection already holds.
+''' </summary>
+Friend Enum ComTypes
+    Telnet = 0
+    Serial = 1
+    TCP = 2
+End Enum
+
 Friend Class ParCommClient
 
     Enum CommError
@@ -384,7 +394,8 @@ Friend Class ParCommClient
 
 
                 Case CInt(ComTypes.Serial)  ' serial Client
-                    Return m_pSerial.WriteCommBlock(bufNext, Timeout)
+                    WriteToComm = m_pSerial.WriteCommBlock(bufNext, Timeout)
+                    CTSDelay = m_pSerial.CTSDelay
 
                 Case CInt(ComTypes.TCP)
                     m_tcpClient.GetStream.Write(bufNext, 0, bufNext.Length)
