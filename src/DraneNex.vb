@@ -1612,7 +1612,7 @@ Partial Public Class DraneNex
                     Next
                 End If
             Case Else
-                mByteCount = arrMsg(6)
+                If nPos = 7 Then mByteCount = arrMsg(6)
                 ReDim mData(0)
                 For i = 0 To nCount - 1
                     If m_memType = MemTypes.OutputCoils_0 Then
