@@ -526,6 +526,7 @@ Partial Public Class DraneNex
             ReDim cMemType_1(CType(nSize / 8, Integer))
             ReDim cMemType_3(nSize)
             ReDim cMemType_4(nSize)
+            RegCount = nSize
         End Function
     End Class
 
@@ -2001,10 +2002,11 @@ Partial Public Class DraneNex
         pcl.DeadTime = m_DeadTime
         pcl.Timeout = m_TimeOut
         pcl.ClientVerified = False
-        pcl.AcceptConnection(m_Listener)
-        ' Handlers are attached after AcceptConnection.
+        ' Handlers are attached before AcceptConnection starts the client's thread, so a request
+        ' that arrives with the connection is not read before anything handles it.
         AddHandler pcl.MsgRecieved, AddressOf Clients_MsgRecieved
         AddHandler pcl.CommEvent, AddressOf Clients_CommEvent
+        pcl.AcceptConnection(m_Listener)
         m_tmrListen.Enabled = True
 
     End Sub

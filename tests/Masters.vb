@@ -11,14 +11,15 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' A Modbus master on the far side of a DraneNex slave, as the tests see it. The slave's listen
-''' timer only ticks while messages are pumped, so the master pumps them while it waits.
+''' A Modbus master on the far side of a DraneNex slave that has station 1 with a table of 100.
+''' The slave's listen timer only ticks while messages are pumped, so the master pumps them while
+''' it waits.
 ''' </summary>
 Friend MustInherit Class Master
     Implements IDisposable
     Public ReadOnly Slave As New DraneNex()
     Public ReadOnly Outcomes As New List(Of Integer)
-    Protected ReadOnly Received As New List(Of Byte)
+    Private ReadOnly m_received As New List(Of Byte)
 
     Protected Sub New()
         Slave.AddPLCAddr(1, 100)
@@ -35,38 +36,57 @@ Friend MustInherit Class Master
         Do
             Application.DoEvents()
             If condition() Then Return True
-            Thread.Sleep(5)
+            Thread.Sleep(2)
         Loop While sw.ElapsedMilliseconds < nMsec
         Return False
     End Function
 
+    ''' <summary>Reads the line on a thread of its own into the received bytes.</summary>
+    Protected Sub StartReading(ByVal line As Stream)
+        Dim reader As New Thread(Sub()
+                                     Dim buf(255) As Byte
+                                     Try
+                                         Do
+                                             Dim n As Integer = line.Read(buf, 0, buf.Length)
+                                             If n <= 0 Then Exit Do
+                                             SyncLock m_received
+                                                 m_received.AddRange(buf.Take(n))
+                                             End SyncLock
+                                         Loop
+                                     Catch
+                                     End Try
+                                 End Sub)
+        reader.IsBackground = True
+        reader.Start()
+    End Sub
+
     ''' <summary>
-    ''' Waits for at least nCount bytes, then until the line is quiet, and takes everything
-    ''' received.
+    ''' Waits until the received bytes make a whole reply, as bComplete judges them, or until the
+    ''' line has been quiet for 100 ms after the first byte; takes everything received.
     ''' </summary>
-    Protected Function Take(ByVal nCount As Integer, ByVal nMsec As Integer) As Byte()
-        Dim nLast As Integer = -1
-        If PumpUntil(Function() Count() >= nCount, nMsec) Then
-            While nLast <> Count()
-                nLast = Count()
-                PumpUntil(Function() False, 100)
-            End While
-        End If
-        SyncLock Received
-            Dim buf As Byte() = Received.ToArray()
-            Received.Clear()
+    Protected Function Take(ByVal bComplete As Func(Of Byte(), Boolean)) As Byte()
+        Dim nLast As Integer = 0
+        PumpUntil(Function() Received().Length > 0, 2000)
+        Do While Received().Length > nLast And Not bComplete(Received())
+            nLast = Received().Length
+            PumpUntil(Function() False, 100)
+        Loop
+        SyncLock m_received
+            Dim buf As Byte() = m_received.ToArray()
+            m_received.Clear()
             Return buf
         End SyncLock
     End Function
 
-    Private Function Count() As Integer
-        SyncLock Received
-            Return Received.Count
+    Private Function Received() As Byte()
+        SyncLock m_received
+            Return m_received.ToArray()
         End SyncLock
     End Function
 
+    ''' <summary>The last outcome the slave raised, waiting a little for one; -1 if none.</summary>
     Public Function LastOutcome() As Integer
-        PumpUntil(Function() Outcomes.Count > 0, 2000)
+        PumpUntil(Function() Outcomes.Count > 0, 1000)
         SyncLock Outcomes
             Return If(Outcomes.Count = 0, -1, Outcomes(Outcomes.Count - 1))
         End SyncLock
@@ -84,35 +104,21 @@ Friend Class TcpMaster
     Private m_transaction As Integer = &H1230
 
     Public Sub New(Optional ByVal setUp As Action(Of DraneNex) = Nothing)
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Slave.IPPort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Slave.IPPort = FreePort()
         Slave.LocalIPAddr = "127.0.0.1"
         Slave.Protocol = ProtocolTypes.ModTCPIP
         If setUp IsNot Nothing Then setUp(Slave)
         Slave.StartServer()
         m_client = New TcpClient("127.0.0.1", Slave.IPPort)
-        Dim reader As New Thread(AddressOf ReadLoop)
-        reader.IsBackground = True
-        reader.Start()
+        StartReading(m_client.GetStream())
     End Sub
 
-    Private Sub ReadLoop()
-        Dim buf(255) As Byte
-        Try
-            Do
-                Dim n As Integer = m_client.GetStream().Read(buf, 0, buf.Length)
-                If n <= 0 Then Exit Do
-                SyncLock Received
-                    For i As Integer = 0 To n - 1
-                        Received.Add(buf(i))
-                    Next
-                End SyncLock
-            Loop
-        Catch
-        End Try
-    End Sub
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     ''' <summary>
     ''' Sends the station address and PDU in an MBAP frame and returns the reply after its MBAP
@@ -126,16 +132,13 @@ Friend Class TcpMaster
         frame(5) = CByte(adu.Length)
         adu.CopyTo(frame, 6)
         m_client.GetStream().Write(frame, 0, frame.Length)
-        Dim reply As Byte() = Take(8, 3000)
+        ' The length field counts what follows the six header bytes.
+        Dim reply As Byte() = Take(Function(buf) buf.Length >= 6 AndAlso buf.Length >= 6 + buf(4) * 256 + buf(5))
         If reply.Length = 0 Then Return Nothing
-        ' The reply echoes the transaction id, and its length field counts what follows it.
-        Assert.Equal(frame(0), reply(0))
-        Assert.Equal(frame(1), reply(1))
-        Assert.Equal(0, reply(2) * 256 + reply(3))
+        ' The reply echoes the transaction id, and protocol id 0.
+        Assert.Equal(New Byte() {frame(0), frame(1), 0, 0}, reply.Take(4).ToArray())
         Assert.Equal(reply.Length - 6, reply(4) * 256 + reply(5))
-        Dim body(reply.Length - 7) As Byte
-        Array.Copy(reply, 6, body, 0, body.Length)
-        Return body
+        Return reply.Skip(6).ToArray()
     End Function
 
     Public Overrides Sub Dispose()
@@ -169,61 +172,36 @@ Friend Class SerialMaster
         Slave.Open()
         Assert.True(PumpUntil(Function() Slave.Connected, 3000))
         m_line = New FileStream(masterEnd, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1)
-        Dim reader As New Thread(AddressOf ReadLoop)
-        reader.IsBackground = True
-        reader.Start()
-    End Sub
-
-    Private Sub ReadLoop()
-        Dim buf(255) As Byte
-        Try
-            Do
-                Dim n As Integer = m_line.Read(buf, 0, buf.Length)
-                If n <= 0 Then Exit Do
-                SyncLock Received
-                    For i As Integer = 0 To n - 1
-                        Received.Add(buf(i))
-                    Next
-                End SyncLock
-            Loop
-        Catch
-        End Try
+        StartReading(m_line)
     End Sub
 
     ''' <summary>Writes the bytes as they are and returns what comes back, if anything.</summary>
     Public Function Send(ByVal frame() As Byte) As Byte()
         m_line.Write(frame, 0, frame.Length)
         m_line.Flush()
-        Return Take(5, 2000)
+        Return Take(Function(buf) False)
     End Function
 
     ''' <summary>
-    ''' Frames the station address and PDU in RTU (CRC) or ASCII (LRC), checks the reply's
-    ''' checksum and returns the reply unframed, or Nothing when no reply comes.
+    ''' Frames the station address and PDU in RTU (CRC, low byte first) or ASCII (LRC), checks
+    ''' the reply's checksum and returns the reply unframed, or Nothing when no reply comes.
     ''' </summary>
     Public Function Ask(ByVal ParamArray adu() As Byte) As Byte()
         If Slave.Protocol = ProtocolTypes.RTU Then
-            Dim crc As Integer = Crc16(adu)
-            Dim frame(adu.Length + 1) As Byte
-            adu.CopyTo(frame, 0)
-            frame(adu.Length) = CByte(crc And 255)
-            frame(adu.Length + 1) = CByte(crc >> 8)
-            Dim reply As Byte() = Send(frame)
+            Dim reply As Byte() = Send(RtuFrame(adu))
             If reply.Length = 0 Then Return Nothing
-            Dim body(reply.Length - 3) As Byte
-            Array.Copy(reply, body, body.Length)
-            crc = Crc16(body)
-            Assert.Equal(New Byte() {CByte(crc And 255), CByte(crc >> 8)}, New Byte() {reply(reply.Length - 2), reply(reply.Length - 1)})
+            Dim body As Byte() = reply.Take(reply.Length - 2).ToArray()
+            Assert.Equal(RtuFrame(body), reply)
             Return body
         End If
         Dim text As String = System.Text.Encoding.ASCII.GetString(Send(System.Text.Encoding.ASCII.GetBytes(AsciiFrame(adu))))
         If text.Length = 0 Then Return Nothing
-        Dim unframed((text.Length - 5) \ 2 - 1) As Byte
-        For i As Integer = 0 To unframed.Length - 1
-            unframed(i) = Convert.ToByte(text.Substring(1 + 2 * i, 2), 16)
+        Dim body2((text.Length - 5) \ 2 - 1) As Byte
+        For i As Integer = 0 To body2.Length - 1
+            body2(i) = Convert.ToByte(text.Substring(1 + 2 * i, 2), 16)
         Next
-        Assert.Equal(AsciiFrame(unframed), text)
-        Return unframed
+        Assert.Equal(AsciiFrame(body2), text)
+        Return body2
     End Function
 
     ''' <summary>The Modbus CRC-16: start at FFFF, reflected polynomial A001.</summary>
@@ -238,15 +216,19 @@ Friend Class SerialMaster
         Return crc
     End Function
 
-    ''' <summary>':', the bytes in upper-case hex, the LRC (the negated byte sum), CR LF.</summary>
+    Public Shared Function RtuFrame(ByVal adu() As Byte) As Byte()
+        Dim crc As Integer = Crc16(adu)
+        Return adu.Concat({CByte(crc And 255), CByte(crc >> 8)}).ToArray()
+    End Function
+
+    ''' <summary>The LRC: the byte sum negated, in 8 bits.</summary>
+    Public Shared Function Lrc(ByVal adu() As Byte) As Integer
+        Return (-adu.Sum(Function(b) CInt(b))) And 255
+    End Function
+
+    ''' <summary>':', the bytes in upper-case hex, the LRC, CR LF.</summary>
     Public Shared Function AsciiFrame(ByVal adu() As Byte) As String
-        Dim sum As Integer = 0
-        Dim text As String = ":"
-        For Each b As Byte In adu
-            sum += b
-            text &= b.ToString("X2")
-        Next
-        Return text & ((-sum) And 255).ToString("X2") & vbCrLf
+        Return ":" & String.Concat(adu.Select(Function(b) b.ToString("X2"))) & Lrc(adu).ToString("X2") & vbCrLf
     End Function
 
     Public Overrides Sub Dispose()
