@@ -22,6 +22,10 @@ Public Class SerialSlaveTests
             ' The checksums are those of the last request and reply.
             Assert.Equal(SerialMaster.Crc16({1, 3, 0, 4, 0, 2}), m.Slave.RxCheckSum)
             Assert.Equal(SerialMaster.Crc16({1, 3, 4, &H12, &H34, 0, 0}), m.Slave.TxCheckSum)
+            ' A refresh turns the slave busy and forgets the checksums.
+            m.Slave.RefreshInfo()
+            Assert.True(m.Slave.Busy)
+            Assert.Equal(0, m.Slave.TxCheckSum + m.Slave.RxCheckSum)
             m.Slave.Close()
             Assert.False(m.Slave.Connected)
             Assert.Null(m.Ask(1, 3, 0, 4, 0, 2))

@@ -213,11 +213,10 @@ Public Class TcpSlaveTests
             Assert.Equal(New String() {"123100000006010600 00ABCD".Replace(" ", "")}, tx.ToArray())
             m.Ask(1, 3, 0, 0, 0, 1)
             Assert.Equal("1232000000050103 02ABCD".Replace(" ", ""), tx(1))
-            ' A scan refreshes: the slave turns busy and forgets its checksums.
+            ' A scan refreshes, which turns the slave busy.
             m.Slave.PollingInterval = 20
             Assert.True(Master.PumpUntil(Function() m.Slave.Busy, 1000))
             m.Slave.PollingInterval = 0
-            Assert.Equal(0, m.Slave.TxCheckSum)
         End Using
         Dim host As New DraneNex()
         Assert.Equal(1.23, host.TruncateFloat(1.239, 2), 9)
