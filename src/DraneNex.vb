@@ -1576,7 +1576,8 @@ Partial Public Class DraneNex
         If m_devType = DeviceTypes.Enron And m_memType = MemTypes.HoldingRegisters_4 Then
             ' An Enron single write always carries four value bytes, which SendSlaveReply echoes.
             If nPos = 4 Then Array.Copy(arrMsg, 4, m_bufData, 0, 4)
-            ' Each Enron address holds a 32-bit value in two table slots, high word first.
+            ' Each Enron address holds a 32-bit value in two table slots, high word first; a read's
+            ' reply counts the registers, two a value.
             If VerifyEnronDWAddress(nIndex) Then
                 nIndex = ConvertEnronIndex(nIndex)
                 nCount *= 2
