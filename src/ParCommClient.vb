@@ -367,6 +367,9 @@ Friend Class ParCommClient
                         ' check for data 
                         If m_tcpClient.GetStream.DataAvailable Then
                             nRead = m_tcpClient.GetStream.Read(buf, 0, buf.Length)
+                        ElseIf m_tcpClient.Client.Poll(0, SelectMode.SelectRead) AndAlso m_tcpClient.Client.Available = 0 Then
+                            ' Readable with no data: the master has closed the connection.
+                            Connected = False
                         End If
                     End If
 

@@ -34,6 +34,22 @@ Public Class TcpSlaveTests
     End Sub
 
     <Fact>
+    Public Sub MastersThatConnectAskAndCloseAreEachAnswered()
+        Using m As New TcpMaster()
+            ' More masters in a row than the slave holds connections: each closed one is dropped.
+            For i As Integer = 1 To 15
+                Using c As New TcpClient("127.0.0.1", m.Slave.IPPort)
+                    c.GetStream().Write(New Byte() {0, CByte(i), 0, 0, 0, 6, 1, 3, 0, 0, 0, 1}, 0, 12)
+                    Assert.True(Master.PumpUntil(Function() c.Available >= 11, 2000), "master " & i & " got no reply")
+                    Dim reply(10) As Byte
+                    c.GetStream().Read(reply, 0, 11)
+                    Assert.Equal(New Byte() {0, CByte(i), 0, 0, 0, 5, 1, 3, 2, 0, 0}, reply)
+                End Using
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WrittenCoilsAreReadBackFromTheirOwnTable()
         Using m As New TcpMaster()
             ' Ten coils from address 3: CD 01 sets 0, 2, 3, 6, 7 and 8 of them.
