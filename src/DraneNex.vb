@@ -1570,6 +1570,7 @@ Partial Public Class DraneNex
         nCount = m_dataLength
         ' A single write carries its value where the others carry the quantity.
         If m_PLCFunction = PLCFunctionTypes.WRITE_SINGLE Then
+            m_dataLength = 1
             nCount = 1
             nPos = 4
         End If

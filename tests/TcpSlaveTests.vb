@@ -160,6 +160,12 @@ Public Class TcpSlaveTests
             ' A single write is echoed as it came.
             Assert.Equal(New Byte() {1, 6, 0, 0, &H12, &H34}, m.Ask(1, 6, 0, 0, &H12, &H34))
             Assert.Equal(&H3412S, m.Slave.InfoShort(0))
+            ' A single write covers one value: its second word is the value, not a quantity.
+            Assert.Equal(1S, m.Slave.DataLength)
+            Assert.Equal(New Byte() {1, 5, 0, 1, &HFF, 0}, m.Ask(1, 5, 0, 1, &HFF, 0))
+            Assert.Equal(1S, m.Slave.DataLength)
+            Assert.Equal(New Byte() {1, 3, 6, &H12, &H34, 0, 0, 0, 0}, m.Ask(1, 3, 0, 0, 0, 3))
+            Assert.Equal(3S, m.Slave.DataLength)
             m.Slave.ReverseBytes = False
             Assert.Equal(New Byte() {1, 3, 2, &H34, &H12}, m.Ask(1, 3, 0, 0, 0, 1))
             m.Slave.ZeroBased = False
