@@ -1567,13 +1567,12 @@ Partial Public Class DraneNex
         m_startAddr = DecodeStartAddr(arrMsg(2) * 256 + arrMsg(3))
         m_dataLength = pConv.Signed16(arrMsg(4) * 256 + arrMsg(5))
         nIndex = m_startAddr
-        nCount = m_dataLength
         ' A single write carries its value where the others carry the quantity.
         If m_PLCFunction = PLCFunctionTypes.WRITE_SINGLE Then
             m_dataLength = 1
-            nCount = 1
             nPos = 4
         End If
+        nCount = m_dataLength
         If m_devType = DeviceTypes.Enron And m_memType = MemTypes.HoldingRegisters_4 Then
             ' An Enron single write always carries four value bytes, which SendSlaveReply echoes.
             If nPos = 4 Then Array.Copy(arrMsg, 4, m_bufData, 0, 4)
