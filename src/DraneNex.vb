@@ -1731,7 +1731,7 @@ Partial Public Class DraneNex
                                             ' before them. 15 characters of header, two per data
                                             ' byte, and 4 for LRC and CR LF make up the frame, so
                                             ' 4 data bytes give 15 + 8 + 4 = 27.
-                                            nByteCount = CInt("&H" & Chr(pc.QueueByteAtPos(13)) & Chr(pc.QueueByteAtPos(14)))
+                                            nByteCount = CInt("&H" & Chr(pc.QueueByteAtPos(previousCount + 13)) & Chr(pc.QueueByteAtPos(previousCount + 14)))
                                             If nByteCount = 0 Then nByteCount = 256
                                             m_Expected = 15 + (nByteCount * 2) + 4
                                             bFrame = True
@@ -1782,13 +1782,12 @@ Partial Public Class DraneNex
                                             If m_devType = DeviceTypes.Enron Then m_Expected = 10 Else m_Expected = 8
                                             bFrame = True
                                         Case 15, 16
-                                            ' The byte count for function codes 15 and 16 is read
-                                            ' at queue position 6, the seventh byte of the
-                                            ' request, which only lines up when the frame starts
-                                            ' at the queue head. A count of 0 is taken as 256. The
-                                            ' frame is 7 header bytes plus the data plus 2 CRC
-                                            ' bytes, so 4 data bytes give 13.
-                                            nByteCount = pc.QueueByteAtPos(6)
+                                            ' The byte count for function codes 15 and 16 is the
+                                            ' seventh byte of the request, counted from where this
+                                            ' frame starts in the queue. A count of 0 is taken as
+                                            ' 256. The frame is 7 header bytes plus the data plus 2
+                                            ' CRC bytes, so 4 data bytes give 13.
+                                            nByteCount = pc.QueueByteAtPos(previousCount + 6)
                                             If nByteCount = 0 Then nByteCount = 256
                                             m_Expected = 7 + nByteCount + 2
                                             bFrame = True
@@ -1835,7 +1834,7 @@ Partial Public Class DraneNex
                                     ' everything after them. A length of 6 makes the whole frame
                                     ' 12 bytes. The frame size is only known once the sixth byte
                                     ' is in.
-                                    nByteCount = pc.QueueByteAtPos(4) * 256 + pc.QueueByteAtPos(5)
+                                    nByteCount = pc.QueueByteAtPos(previousCount + 4) * 256 + pc.QueueByteAtPos(previousCount + 5)
                                     m_Expected = 6 + nByteCount
                                     bFrame = True
                                 End If
@@ -1917,9 +1916,11 @@ Partial Public Class DraneNex
         Dim ipAdd As System.Net.IPAddress = System.Net.IPAddress.Parse(m_LocalIPAddr)
 
         localEndPoint = New System.Net.IPEndPoint(ipAdd, m_IPPort)
+        If m_Listener IsNot Nothing Then m_Listener.Stop()
         m_Listener = New TcpListener(localEndPoint)
-        m_tmrListen.Enabled = True
+        ' The timer starts only once the listener does, so a failed Start leaves it off.
         m_Listener.Start()
+        m_tmrListen.Enabled = True
         ' In server mode the Connected property follows psClient, so it is set to True here.
         psClient.Connected = True
     End Sub
@@ -1991,7 +1992,7 @@ Partial Public Class DraneNex
         ' The tick is kept off while a connection is accepted and set up, and turned back on at
         ' the end.
         m_tmrListen.Enabled = False
-        If m_ArrClients.Count > m_MaxConnections Then   'We have reached the maximum number of connections
+        If m_ArrClients.Count >= m_MaxConnections Then   'We have reached the maximum number of connections
             m_tmrListen.Enabled = True
             Exit Sub
         End If

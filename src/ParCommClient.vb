@@ -218,7 +218,9 @@ Friend Class ParCommClient
     End Sub
 
     Public Sub QueueWrite(ByVal bufIn() As Byte)
-        m_arrWrites.Enqueue(bufIn)
+        SyncLock m_arrWrites
+            m_arrWrites.Enqueue(bufIn)
+        End SyncLock
     End Sub
 
     Public Function SerialLineStatus() As Integer
@@ -460,7 +462,7 @@ Friend Class ParCommClient
     Private Sub CloseComm()
         Try
             Select Case CommType
-                Case CInt(ComTypes.Telnet)
+                Case CInt(ComTypes.Telnet), CInt(ComTypes.TCP)
                     If Not IsNothing(m_tcpClient) Then
                         m_tcpClient.Close()
                     End If
@@ -497,10 +499,12 @@ Friend Class ParCommClient
 
     Private Function GetNextWrite(ByRef bufOut() As Byte) As Boolean
         Try
-            If (m_arrWrites.Count > 0) Then
-                bufOut = CType(m_arrWrites.Dequeue(), Byte())
-                Return True
-            End If
+            SyncLock m_arrWrites
+                If (m_arrWrites.Count > 0) Then
+                    bufOut = CType(m_arrWrites.Dequeue(), Byte())
+                    Return True
+                End If
+            End SyncLock
         Catch
             Return False
         End Try

@@ -339,7 +339,7 @@ Friend Class ParConverter
 
         End Try
 
-        SetArrShort32 = Index + 4
+        SetArrShort32 = Index + 2
     End Function
 
 

@@ -572,12 +572,16 @@ Friend Class ParSerial
             DCB.StopBits = CType(meStopBit, Byte)
 
             nErr = SetCommState(mhRS, DCB)
-            If nErr = 0 Then Return False
+            If nErr = 0 Then
+                Close()
+                Return False
+            End If
             nErr = SetupComm(mhRS, miBufferSize, miBufferSize)
 
             ' Timeouts are applied last, after the state and queue sizes have been set.
             pSetTimeout()
         Catch ex As Exception
+            Close()
             Return False
         End Try
         Return True
@@ -739,7 +743,10 @@ Friend Class ParSerial
                 Dim OS As New OVERLAPPED
                 nResult = WriteFile(mhRS, byteArrWrite, byteArrWrite.Length, nBytesWritten, OS)
 
-                If nResult = 0 Then Return WRITE_ERR_TIMEOUT
+                If nResult = 0 Then
+                    Rts = False
+                    Return WRITE_ERR_TIMEOUT
+                End If
 
                 ' Polls until the driver's output queue is empty. Without this wait, RTS could
                 ' drop while bytes are still queued and the tail of the frame would be cut off.

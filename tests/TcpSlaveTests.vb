@@ -31,6 +31,17 @@ Public Class TcpSlaveTests
             m.Slave.CloseServer()
             Assert.Throws(Of SocketException)(Sub() Call New TcpClient("127.0.0.1", nPort).Close())
         End Using
+        ' A port already in use: StartServer throws, and the listen timer is left off.
+        Dim other As New TcpListener(Net.IPAddress.Loopback, nPort)
+        other.Start()
+        Dim s As New DraneNex() With {.LocalIPAddr = "127.0.0.1", .IPPort = nPort}
+        Try
+            Assert.Throws(Of SocketException)(Sub() s.StartServer())
+            Assert.Null(Record.Exception(Sub() Master.PumpUntil(Function() False, 300)))
+        Finally
+            other.Stop()
+            s.Close()
+        End Try
     End Sub
 
     <Fact>
@@ -70,6 +81,15 @@ Public Class TcpSlaveTests
             Assert.Equal(New Byte() {1, 3, 6, 0, 0, &H12, &H34, &HAB, &HCD}, m.Ask(1, 3, 0, 8, 0, 3))
             ' Input registers are a table of their own.
             Assert.Equal(New Byte() {1, 4, 4, 0, 0, 0, 0}, m.Ask(1, 4, 0, 9, 0, 2))
+            ' A read and a longer write in one send: each frame's length comes from its own header.
+            Using c As New TcpClient("127.0.0.1", m.Slave.IPPort)
+                c.GetStream().Write(New Byte() {0, 1, 0, 0, 0, 6, 1, 3, 0, 9, 0, 1, 0, 2, 0, 0, 0, 9, 1, 16, 0, 9, 0, 1, 2, &H56, &H78}, 0, 27)
+                Assert.True(Master.PumpUntil(Function() c.Available >= 23, 2000), "the write got no reply")
+                Dim reply(22) As Byte
+                c.GetStream().Read(reply, 0, 23)
+                Assert.Equal(New Byte() {0, 1, 0, 0, 0, 5, 1, 3, 2, &H12, &H34, 0, 2, 0, 0, 0, 6, 1, 16, 0, 9, 0, 1}, reply)
+            End Using
+            Assert.Equal(New Byte() {1, 3, 2, &H56, &H78}, m.Ask(1, 3, 0, 9, 0, 1))
         End Using
     End Sub
 
