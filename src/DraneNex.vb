@@ -47,7 +47,7 @@ Partial Public Class DraneNex
     Private m_TimeOut As Integer = 1000
     Private m_Busy As Boolean = False
     Private m_protocol As ProtocolTypes = ProtocolTypes.RTU
-    Private m_pLCAddr As Byte = 1
+    Private m_PLCAddr As Byte = 1
     Private m_memType As MemTypes
     Private m_startAddr As Integer = 1
     Private m_dataLength As Short = 1
@@ -82,8 +82,8 @@ Partial Public Class DraneNex
 
     Public Sub Open()
         ' The enum values are indexes, and GetBaudRateIdx turns them into a bit rate.
-        psClient.BaudRate = GetBaudRateIdx(m_baudRate)
-        psClient.SerialPort = m_commPort
+        psClient.BaudRate = GetBaudRateIdx(m_BaudRate)
+        psClient.SerialPort = m_CommPort
         psClient.Databits = GetDataBitsIdx(m_DataBits)
         psClient.Parity = m_Parity
         psClient.StopBits = m_StopBits
@@ -134,10 +134,10 @@ Partial Public Class DraneNex
     End Property
     Public Property CommPort() As Integer
         Get
-            CommPort = m_commPort
+            CommPort = m_CommPort
         End Get
         Set(ByVal Value As Integer)
-            m_commPort = Value
+            m_CommPort = Value
         End Set
     End Property
     Public Property LocalIPAddr() As String
@@ -158,10 +158,10 @@ Partial Public Class DraneNex
     End Property
     Public Property BaudRate() As SerialSettings.BaudRate
         Get
-            BaudRate = m_baudRate
+            BaudRate = m_BaudRate
         End Get
         Set(ByVal Value As SerialSettings.BaudRate)
-            m_baudRate = Value
+            m_BaudRate = Value
         End Set
     End Property
     Public Property DataBits() As SerialSettings.DataBits
@@ -337,11 +337,11 @@ Partial Public Class DraneNex
 
     Public Property PLCAddr() As Short
         Get
-            PLCAddr = m_pLCAddr
+            PLCAddr = m_PLCAddr
         End Get
         Set(ByVal Value As Short)
             ' CByte throws for values outside 0 to 255.
-            m_pLCAddr = CByte(Value)
+            m_PLCAddr = CByte(Value)
         End Set
     End Property
 
@@ -539,7 +539,7 @@ Partial Public Class DraneNex
                 ' If the station is not found, the memory type is not listed, or an index throws,
                 ' the result is False.
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 ' Coil tables hold 8 bits per byte: Index 13 is byte 1, bit 5.
@@ -576,7 +576,7 @@ Partial Public Class DraneNex
             Dim arr() As Byte
 
             For Each objItem In SlaveMemList
-                If objItem.PLCAddr = m_pLCAddr Then
+                If objItem.PLCAddr = m_PLCAddr Then
                     Select Case (m_memType)
                         Case (MemTypes.OutputCoils_0)
                             Return objItem.MemType_0(Index - 0)
@@ -604,7 +604,7 @@ Partial Public Class DraneNex
             Dim arr(1) As Byte
             Try
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 ' For coil tables, two consecutive bytes are joined into one
@@ -634,7 +634,7 @@ Partial Public Class DraneNex
             Dim hlpArrByte(3) As Byte
             Try
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 ' The bytes come from Index*2-1 to Index*2+2, in reverse order.
@@ -687,7 +687,7 @@ Partial Public Class DraneNex
             Dim hlpArrByte(3) As Byte
             Try
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 hlpArrByte(3) = objItem.MemType_0(((Index * 2) - 1))
@@ -732,7 +732,7 @@ Partial Public Class DraneNex
             Dim hlpArrByte(3) As Byte
             Try
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 ' The two bytes within each half keep their positions swapped, but
@@ -779,7 +779,7 @@ Partial Public Class DraneNex
             Dim hlpArrByte(3) As Byte
             Try
                 For Each objItem In SlaveMemList
-                    If objItem.PLCAddr = m_pLCAddr Then
+                    If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
                                 hlpArrByte(1) = objItem.MemType_0(((Index * 2) - 1))
@@ -985,7 +985,7 @@ Partial Public Class DraneNex
         If nException > 0 Then bException = True
         Dim crc As Byte()
         Dim crcs As String
-        Dim oFName As String
+        Dim strFrame As String
         Dim bufTx() As Byte
 
         ' While PLCFunction is still CONNECT from Open, no reply is built.
@@ -1127,12 +1127,12 @@ Partial Public Class DraneNex
                         ' over the 2 * nSize hex characters only.
                         nLen = (nSize * 2) + 5
                         ReDim bufTx(nLen - 1)
-                        oFName = ":"
+                        strFrame = ":"
                         For nIndex = 0 To nSize - 1
-                            oFName += Hex(m_bufOut(nIndex)).PadLeft(2, "0"c)
+                            strFrame += Hex(m_bufOut(nIndex)).PadLeft(2, "0"c)
                         Next
-                        For nIndex = 0 To oFName.Length - 1
-                            bufTx(nIndex) = Asc(oFName.Substring(nIndex, 1))
+                        For nIndex = 0 To strFrame.Length - 1
+                            bufTx(nIndex) = Asc(strFrame.Substring(nIndex, 1))
                         Next
                         CreateLRC(bufTx, nLen - 5, crcs, False)
                         bufTx(nLen - 4) = Asc(crcs.Substring(0, 1))
@@ -1165,7 +1165,7 @@ Partial Public Class DraneNex
             m_MsgType = 0
             ' The station that was just answered becomes the current PLCAddr, so the Info
             ' properties read its tables next.
-            m_pLCAddr = mPlcAddr
+            m_PLCAddr = mPlcAddr
             If m_ShowMsg = True Then
                 m_strSent = ""
                 For nIndex = 0 To UBound(bufTx, 1)
@@ -1961,7 +1961,7 @@ Partial Public Class DraneNex
     Private Sub Clients_CommEvent(ByVal pc As ParCommClient, ByVal strMsg As String) Handles psClient.CommEvent
 
     End Sub
-    Private Sub Clients__CommResult(ByVal pc As ParCommClient, ByVal nError As ParCommClient.CommError)
+    Private Sub Clients_CommResult(ByVal pc As ParCommClient, ByVal nError As ParCommClient.CommError)
 
     End Sub
     Private Sub m_tmrListen_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_tmrListen.Tick

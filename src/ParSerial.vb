@@ -712,7 +712,7 @@ Friend Class ParSerial
         Try
             ' Both queues are purged before every write, so any received bytes the caller has not
             ' read yet are discarded here.
-            PurgeComm(mhRS, PurgeBuffers.RxClear Or PurgeBuffers.TxClear)
+            PurgeComm(mhRS, PurgeBuffers.RXClear Or PurgeBuffers.TxClear)
 
             If (m_LineControl = True) Then
                 ' Half-duplex turnaround: RTS is raised, then the code waits either for CTS from
