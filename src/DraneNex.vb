@@ -96,7 +96,7 @@ Partial Public Class DraneNex
         psClient.CTSEnable = Me.m_CTSEnable
         psClient.RTSOffDelay = Me.m_RTSOffDelay
         psClient.RTSOnDelay = Me.m_RTSOnDelay
-        psClient.CommType = 1
+        psClient.CommType = ComTypes.Serial
         psClient.Timeout = m_TimeOut
         psClient.DeadTime = 0
         m_PLCFunction = PLCFunctionTypes.CONNECT
@@ -956,7 +956,7 @@ Partial Public Class DraneNex
     Private Sub Timeout_Elapsed(ByVal obj As Object)
         ' This fires result 1 on every period for as long as Busy stays set.
         If m_Busy = True Then
-            FireOutcome(1)
+            FireOutcome(ErrorCodes.ERR_TIMEOUT)
         End If
     End Sub
     Private Sub StopTimeout()
@@ -992,7 +992,7 @@ Partial Public Class DraneNex
         If m_PLCFunction = PLCFunctionTypes.CONNECT Then Exit Sub
         ' Outcome 6 means the client is no longer connected.
         If pc.Connected = False Then
-            FireOutcome(6)
+            FireOutcome(ErrorCodes.ERR_CONNCLOSED)
             Exit Sub
         End If
         Try
@@ -1176,10 +1176,10 @@ Partial Public Class DraneNex
             QueueByteMsg(pc, bufTx)
             ' Exception replies do not raise a success outcome.
             If Not bException = True Then
-                FireOutcome(0)
+                FireOutcome(ErrorCodes.ERR_SUCCESS)
             End If
         Catch ex As Exception
-            FireOutcome(100)
+            FireOutcome(ErrorCodes.ERR_SYSTEM)
         End Try
     End Sub
 
@@ -1446,20 +1446,20 @@ Partial Public Class DraneNex
                         If arrMsg(0) <> 58 Then  'String should start with a :
                             ' The framing errors 12, 13 and 11 leave Busy set, because FireOutcome
                             ' is called with bStayBusy.
-                            FireOutcome(12, True)
+                            FireOutcome(ErrorCodes.ERR_NOCOLON, True)
                             Exit Sub
                         End If
                         ' In VB, Not applies to the whole comparison, so this reads as "last byte
                         ' is not LF or the one before is not CR".
                         If Not arrMsg(arrRet - 1) = 10 Or Not arrMsg(arrRet - 2) = 13 Then
-                            FireOutcome(13, True)
+                            FireOutcome(ErrorCodes.ERR_NOCRLF, True)
                             Exit Sub
                         End If
                         CreateLRC(arrMsg, arrRet - 5, crcs, True)
                         ' The LRC is compared as the two hex characters the sender wrote, so their
                         ' case has to match what Hex returns, which is upper case.
                         If Not arrMsg(arrRet - 4) = Asc(crcs.Substring(0, 1)) Or Not arrMsg(arrRet - 3) = Asc(crcs.Substring(1, 1)) Then
-                            FireOutcome(11, True)
+                            FireOutcome(ErrorCodes.ERR_BADCHKSUM, True)
                             Exit Sub
                         End If
                         'strip header, footer, and LRC
@@ -1475,7 +1475,7 @@ Partial Public Class DraneNex
                     Case ProtocolTypes.RTU
                         CreateCRC(arrMsg, arrMsg.Length - 2, crc, True)
                         If Not arrMsg(UBound(arrMsg, 1) - 1) = crc(0) Or Not arrMsg(UBound(arrMsg, 1)) = crc(1) Then
-                            FireOutcome(11, True)
+                            FireOutcome(ErrorCodes.ERR_BADCHKSUM, True)
                             Exit Sub
                         End If
                     Case ProtocolTypes.ModTCPIP
@@ -1509,7 +1509,7 @@ Partial Public Class DraneNex
                 ' frame is an exception, reported as 1000 plus the exception code, and Busy stays
                 ' set.
                 If (arrMsg(m + 1) And 128) <> 0 Then
-                    FireOutcome(1000 + arrMsg(m + 2), True)
+                    FireOutcome(ErrorCodes.ERR_EXCEPTION + arrMsg(m + 2), True)
                     Exit Sub
                 End If
 
@@ -1521,7 +1521,7 @@ Partial Public Class DraneNex
         Catch ex As Exception
             ' Any exception while parsing gives outcome 100. If ProcessRecievedMsg returns False,
             ' the outcome is 109.
-            FireOutcome(100)
+            FireOutcome(ErrorCodes.ERR_SYSTEM)
         End Try
     End Sub
     ''' <summary>
@@ -1739,7 +1739,7 @@ Partial Public Class DraneNex
                                             m_Expected = 17
                                             bFrame = True
                                         Case Else
-                                            FireOutcome(2)
+                                            FireOutcome(ErrorCodes.ERR_FUNCTION)
                                             pc.PurgeCommBuf()
                                             pc.QueueClearAll()
                                             bList.Clear()
@@ -1798,7 +1798,7 @@ Partial Public Class DraneNex
                                             ' An unknown function code throws away everything
                                             ' received so far, including any good frame behind it,
                                             ' so the stream can resync.
-                                            FireOutcome(2)
+                                            FireOutcome(ErrorCodes.ERR_FUNCTION)
                                             pc.PurgeCommBuf()
                                             pc.QueueClearAll()
                                             bList.Clear()
@@ -1999,8 +1999,7 @@ Partial Public Class DraneNex
         Dim pcl As New ParCommClient
 
         m_ArrClients.Add(pcl)
-        ' CommType 2 marks a client accepted over TCP. Open uses 1 for the serial link.
-        pcl.CommType = 2
+        pcl.CommType = ComTypes.TCP
         pcl.DeadTime = m_DeadTime
         pcl.Timeout = m_TimeOut
         pcl.ClientVerified = False

@@ -297,11 +297,11 @@ Friend Class ParCommClient
                 If Connected Then
                     ' First write commands
                     Select Case WriteToComm()
-                        Case 1  ' Command Timed out
+                        Case ParSerial.WRITE_ERR_TIMEOUT
                             RaiseEvent CommResult(Me, CommError.COMMERR_TIMEOUT)
-                        Case 2 ' CTS not enabled
+                        Case ParSerial.WRITE_ERR_CTSTIMEOUT
                             RaiseEvent CommResult(Me, CommError.COMMERR_CTSTIMEOUT)
-                        Case 3
+                        Case ParSerial.WRITE_ERR_PORTCLOSED
                             RaiseEvent CommResult(Me, CommError.COMMERR_WRITEFAIL)
 
 
