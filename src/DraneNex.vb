@@ -545,20 +545,20 @@ Partial Public Class DraneNex
                                 ' Coil tables hold 8 bits per byte: Index 13 is byte 1, bit 5.
                                 ' Register tables hold 16 bits per register: Index 37 is register
                                 ' 2, bit 5.
-                                byteInd = CType(Int((Index - 0) / 8), Integer)
-                                bitInd = CType(Index - 0 - (8 * byteInd), Short)
+                                byteInd = CType(Int(Index / 8), Integer)
+                                bitInd = CType(Index - (8 * byteInd), Short)
                                 Return CBool((pConv.GetBit(objItem.MemType_0(byteInd), bitInd)))
                             Case (MemTypes.InputCoils_1)
-                                byteInd = CType(Int((Index - 0) / 8), Integer)
-                                bitInd = CType(Index - 0 - (8 * byteInd), Short)
+                                byteInd = CType(Int(Index / 8), Integer)
+                                bitInd = CType(Index - (8 * byteInd), Short)
                                 Return CBool((pConv.GetBit(objItem.MemType_1(byteInd), bitInd)))
                             Case (MemTypes.InputRegisters_3)
-                                byteInd = CType(Int((Index - 0) / 16), Integer)
-                                bitInd = CType(Index - 0 - (16 * byteInd), Short)
+                                byteInd = CType(Int(Index / 16), Integer)
+                                bitInd = CType(Index - (16 * byteInd), Short)
                                 Return CBool((pConv.GetBit(objItem.MemType_3(byteInd), bitInd)))
                             Case (MemTypes.HoldingRegisters_4)
-                                byteInd = CType(Int((Index - 0) / 16), Integer)
-                                bitInd = CType(Index - 0 - (16 * byteInd), Short)
+                                byteInd = CType(Int(Index / 16), Integer)
+                                bitInd = CType(Index - (16 * byteInd), Short)
                                 Return CBool((pConv.GetBit(objItem.MemType_4(byteInd), bitInd)))
                         End Select
                     End If
@@ -579,19 +579,19 @@ Partial Public Class DraneNex
                 If objItem.PLCAddr = m_PLCAddr Then
                     Select Case (m_memType)
                         Case (MemTypes.OutputCoils_0)
-                            Return objItem.MemType_0(Index - 0)
+                            Return objItem.MemType_0(Index)
                         Case (MemTypes.InputCoils_1)
-                            Return objItem.MemType_1(Index - 0)
+                            Return objItem.MemType_1(Index)
                         Case (MemTypes.InputRegisters_3)
                             ' Each register yields two bytes, and Index Mod 2 picks which one.
                             ' There is no Try here, so an out-of-range Index throws to the caller.
-                            wrkInd = CType(Int((Index - 0) / 2), Integer)
+                            wrkInd = CType(Int(Index / 2), Integer)
                             arr = pConv.GetBytes(objItem.MemType_3(wrkInd))
-                            Return arr(((Index - 0) Mod 2))
+                            Return arr(Index Mod 2)
                         Case (MemTypes.HoldingRegisters_4)
-                            wrkInd = CType(Int((Index - 0) / 2), Integer)
+                            wrkInd = CType(Int(Index / 2), Integer)
                             arr = pConv.GetBytes(objItem.MemType_4(wrkInd))
-                            Return arr(((Index - 0) Mod 2))
+                            Return arr(Index Mod 2)
                     End Select
                 End If
             Next
@@ -609,17 +609,17 @@ Partial Public Class DraneNex
                             Case (MemTypes.OutputCoils_0)
                                 ' For coil tables, two consecutive bytes are joined into one
                                 ' Short.
-                                arr(0) = objItem.MemType_0((Index - 0) * 2)
-                                arr(1) = objItem.MemType_0(((Index - 0) * 2) + 1)
+                                arr(0) = objItem.MemType_0(Index * 2)
+                                arr(1) = objItem.MemType_0((Index * 2) + 1)
                                 Return pConv.GetArrShort(arr, 0, True)
                             Case (MemTypes.InputCoils_1)
-                                arr(0) = objItem.MemType_1((Index - 0) * 2)
-                                arr(1) = objItem.MemType_1(((Index - 0) * 2) + 1)
+                                arr(0) = objItem.MemType_1(Index * 2)
+                                arr(1) = objItem.MemType_1((Index * 2) + 1)
                                 Return pConv.GetArrShort(arr, 0, True)
                             Case (MemTypes.InputRegisters_3)
-                                Return objItem.MemType_3(Index - 0)
+                                Return objItem.MemType_3(Index)
                             Case (MemTypes.HoldingRegisters_4)
-                                Return objItem.MemType_4(Index - 0)
+                                Return objItem.MemType_4(Index)
                         End Select
                     End If
                 Next
@@ -640,16 +640,16 @@ Partial Public Class DraneNex
                                 ' The bytes come from Index*2-1 to Index*2+2, in reverse order.
                                 ' Index 0 reads position -1, which throws; the exception is
                                 ' swallowed and 0 is returned.
-                                hlpArrByte(3) = objItem.MemType_0(((Index * 2) - 1))
-                                hlpArrByte(2) = objItem.MemType_0(((Index * 2) + 1) - 1)
-                                hlpArrByte(1) = objItem.MemType_0(((Index * 2) + 2) - 1)
-                                hlpArrByte(0) = objItem.MemType_0(((Index * 2) + 3) - 1)
+                                hlpArrByte(3) = objItem.MemType_0((Index * 2) - 1)
+                                hlpArrByte(2) = objItem.MemType_0(Index * 2)
+                                hlpArrByte(1) = objItem.MemType_0((Index * 2) + 1)
+                                hlpArrByte(0) = objItem.MemType_0((Index * 2) + 2)
                                 Return pConv.GetArrSingle(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputCoils_1)
-                                hlpArrByte(3) = objItem.MemType_1(((Index * 2) - 1))
-                                hlpArrByte(2) = objItem.MemType_1(((Index * 2) + 1) - 1)
-                                hlpArrByte(1) = objItem.MemType_1(((Index * 2) + 2) - 1)
-                                hlpArrByte(0) = objItem.MemType_1(((Index * 2) + 3) - 1)
+                                hlpArrByte(3) = objItem.MemType_1((Index * 2) - 1)
+                                hlpArrByte(2) = objItem.MemType_1(Index * 2)
+                                hlpArrByte(1) = objItem.MemType_1((Index * 2) + 1)
+                                hlpArrByte(0) = objItem.MemType_1((Index * 2) + 2)
 
                                 Return pConv.GetArrSingle(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputRegisters_3)
@@ -657,8 +657,8 @@ Partial Public Class DraneNex
                                 ' The register at Index goes into element 1 and the next register
                                 ' into element 0. InfoModFloat and InfoModInteger keep them in
                                 ' order, so each pair differs only in word order.
-                                hlpArrShort(1) = objItem.MemType_3(Index - 0)
-                                hlpArrShort(0) = objItem.MemType_3((Index + 1) - 0)
+                                hlpArrShort(1) = objItem.MemType_3(Index)
+                                hlpArrShort(0) = objItem.MemType_3(Index + 1)
                                 Return pConv.GetArrSingleFromShort(hlpArrShort, 0, False, False)
 
                             Case (MemTypes.HoldingRegisters_4)
@@ -669,8 +669,8 @@ Partial Public Class DraneNex
                                         Index = ConvertEnronIndex(Index)
                                     End If
                                 End If
-                                hlpArrShort(1) = objItem.MemType_4(Index - 0)
-                                hlpArrShort(0) = objItem.MemType_4((Index + 1) - 0)
+                                hlpArrShort(1) = objItem.MemType_4(Index)
+                                hlpArrShort(0) = objItem.MemType_4(Index + 1)
                                 Return pConv.GetArrSingleFromShort(hlpArrShort, 0, False, False)
                         End Select
                     End If
@@ -690,22 +690,22 @@ Partial Public Class DraneNex
                     If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
-                                hlpArrByte(3) = objItem.MemType_0(((Index * 2) - 1))
-                                hlpArrByte(2) = objItem.MemType_0(((Index * 2) + 1) - 1)
-                                hlpArrByte(1) = objItem.MemType_0(((Index * 2) + 2) - 1)
-                                hlpArrByte(0) = objItem.MemType_0(((Index * 2) + 3) - 1)
+                                hlpArrByte(3) = objItem.MemType_0((Index * 2) - 1)
+                                hlpArrByte(2) = objItem.MemType_0(Index * 2)
+                                hlpArrByte(1) = objItem.MemType_0((Index * 2) + 1)
+                                hlpArrByte(0) = objItem.MemType_0((Index * 2) + 2)
                                 Return pConv.GetArrInteger(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputCoils_1)
-                                hlpArrByte(3) = objItem.MemType_1(((Index * 2) - 1))
-                                hlpArrByte(2) = objItem.MemType_1(((Index * 2) + 1) - 1)
-                                hlpArrByte(1) = objItem.MemType_1(((Index * 2) + 2) - 1)
-                                hlpArrByte(0) = objItem.MemType_1(((Index * 2) + 3) - 1)
+                                hlpArrByte(3) = objItem.MemType_1((Index * 2) - 1)
+                                hlpArrByte(2) = objItem.MemType_1(Index * 2)
+                                hlpArrByte(1) = objItem.MemType_1((Index * 2) + 1)
+                                hlpArrByte(0) = objItem.MemType_1((Index * 2) + 2)
 
                                 Return pConv.GetArrInteger(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputRegisters_3)
 
-                                hlpArrShort(1) = objItem.MemType_3(Index - 0)
-                                hlpArrShort(0) = objItem.MemType_3((Index + 1) - 0)
+                                hlpArrShort(1) = objItem.MemType_3(Index)
+                                hlpArrShort(0) = objItem.MemType_3(Index + 1)
                                 Return pConv.GetArrIntegerFromShort(hlpArrShort, 0, False, False)
 
                             Case (MemTypes.HoldingRegisters_4)
@@ -714,8 +714,8 @@ Partial Public Class DraneNex
                                         Index = ConvertEnronIndex(Index)
                                     End If
                                 End If
-                                hlpArrShort(1) = objItem.MemType_4(Index - 0)
-                                hlpArrShort(0) = objItem.MemType_4((Index + 1) - 0)
+                                hlpArrShort(1) = objItem.MemType_4(Index)
+                                hlpArrShort(0) = objItem.MemType_4(Index + 1)
                                 Return pConv.GetArrIntegerFromShort(hlpArrShort, 0, False, False)
                         End Select
                     End If
@@ -737,22 +737,22 @@ Partial Public Class DraneNex
                             Case (MemTypes.OutputCoils_0)
                                 ' The two bytes within each half keep their positions swapped, but
                                 ' the halves are in the opposite order to InfoFloat.
-                                hlpArrByte(1) = objItem.MemType_0(((Index * 2) - 1))
-                                hlpArrByte(0) = objItem.MemType_0(((Index * 2) + 1) - 1)
-                                hlpArrByte(3) = objItem.MemType_0(((Index * 2) + 2) - 1)
-                                hlpArrByte(2) = objItem.MemType_0(((Index * 2) + 3) - 1)
+                                hlpArrByte(1) = objItem.MemType_0((Index * 2) - 1)
+                                hlpArrByte(0) = objItem.MemType_0(Index * 2)
+                                hlpArrByte(3) = objItem.MemType_0((Index * 2) + 1)
+                                hlpArrByte(2) = objItem.MemType_0((Index * 2) + 2)
                                 Return pConv.GetArrSingle(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputCoils_1)
-                                hlpArrByte(1) = objItem.MemType_1(((Index * 2) - 1))
-                                hlpArrByte(0) = objItem.MemType_1(((Index * 2) + 1) - 1)
-                                hlpArrByte(3) = objItem.MemType_1(((Index * 2) + 2) - 1)
-                                hlpArrByte(2) = objItem.MemType_1(((Index * 2) + 3) - 1)
+                                hlpArrByte(1) = objItem.MemType_1((Index * 2) - 1)
+                                hlpArrByte(0) = objItem.MemType_1(Index * 2)
+                                hlpArrByte(3) = objItem.MemType_1((Index * 2) + 1)
+                                hlpArrByte(2) = objItem.MemType_1((Index * 2) + 2)
 
                                 Return pConv.GetArrSingle(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputRegisters_3)
 
-                                hlpArrShort(0) = objItem.MemType_3(Index - 0)
-                                hlpArrShort(1) = objItem.MemType_3((Index + 1) - 0)
+                                hlpArrShort(0) = objItem.MemType_3(Index)
+                                hlpArrShort(1) = objItem.MemType_3(Index + 1)
                                 Return pConv.GetArrSingleFromShort(hlpArrShort, 0, False, False)
 
                             Case (MemTypes.HoldingRegisters_4)
@@ -761,8 +761,8 @@ Partial Public Class DraneNex
                                         Index = ConvertEnronIndex(Index)
                                     End If
                                 End If
-                                hlpArrShort(0) = objItem.MemType_4(Index - 0)
-                                hlpArrShort(1) = objItem.MemType_4((Index + 1) - 0)
+                                hlpArrShort(0) = objItem.MemType_4(Index)
+                                hlpArrShort(1) = objItem.MemType_4(Index + 1)
                                 Return pConv.GetArrSingleFromShort(hlpArrShort, 0, False, False)
                         End Select
                     End If
@@ -782,22 +782,22 @@ Partial Public Class DraneNex
                     If objItem.PLCAddr = m_PLCAddr Then
                         Select Case (m_memType)
                             Case (MemTypes.OutputCoils_0)
-                                hlpArrByte(1) = objItem.MemType_0(((Index * 2) - 1))
-                                hlpArrByte(0) = objItem.MemType_0(((Index * 2) + 1) - 1)
-                                hlpArrByte(3) = objItem.MemType_0(((Index * 2) + 2) - 1)
-                                hlpArrByte(2) = objItem.MemType_0(((Index * 2) + 3) - 1)
+                                hlpArrByte(1) = objItem.MemType_0((Index * 2) - 1)
+                                hlpArrByte(0) = objItem.MemType_0(Index * 2)
+                                hlpArrByte(3) = objItem.MemType_0((Index * 2) + 1)
+                                hlpArrByte(2) = objItem.MemType_0((Index * 2) + 2)
                                 Return pConv.GetArrInteger(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputCoils_1)
-                                hlpArrByte(1) = objItem.MemType_1(((Index * 2) - 1))
-                                hlpArrByte(0) = objItem.MemType_1(((Index * 2) + 1) - 1)
-                                hlpArrByte(3) = objItem.MemType_1(((Index * 2) + 2) - 1)
-                                hlpArrByte(2) = objItem.MemType_1(((Index * 2) + 3) - 1)
+                                hlpArrByte(1) = objItem.MemType_1((Index * 2) - 1)
+                                hlpArrByte(0) = objItem.MemType_1(Index * 2)
+                                hlpArrByte(3) = objItem.MemType_1((Index * 2) + 1)
+                                hlpArrByte(2) = objItem.MemType_1((Index * 2) + 2)
 
                                 Return pConv.GetArrInteger(hlpArrByte, 0, False, False)
                             Case (MemTypes.InputRegisters_3)
 
-                                hlpArrShort(0) = objItem.MemType_3(Index - 0)
-                                hlpArrShort(1) = objItem.MemType_3((Index + 1) - 0)
+                                hlpArrShort(0) = objItem.MemType_3(Index)
+                                hlpArrShort(1) = objItem.MemType_3(Index + 1)
                                 Return pConv.GetArrIntegerFromShort(hlpArrShort, 0, False, False)
 
                             Case (MemTypes.HoldingRegisters_4)
@@ -806,8 +806,8 @@ Partial Public Class DraneNex
                                         Index = ConvertEnronIndex(Index)
                                     End If
                                 End If
-                                hlpArrShort(0) = objItem.MemType_4(Index - 0)
-                                hlpArrShort(1) = objItem.MemType_4((Index + 1) - 0)
+                                hlpArrShort(0) = objItem.MemType_4(Index)
+                                hlpArrShort(1) = objItem.MemType_4(Index + 1)
                                 Return pConv.GetArrIntegerFromShort(hlpArrShort, 0, False, False)
                         End Select
                     End If
