@@ -442,12 +442,10 @@ Partial Public Class DraneNex
             m_Start = Environment.TickCount
         End Sub
         Public Function StopElapsed() As Integer
-            Dim totTm As Integer
             Try
                 ' Once TickCount has wrapped past its maximum since StartElapsed, this subtraction
                 ' overflows under VB's default integer checks, and -1 is returned.
-                totTm = Environment.TickCount - m_Start
-                StopElapsed = totTm
+                StopElapsed = Environment.TickCount - m_Start
             Catch
                 StopElapsed = -1
             End Try
@@ -831,12 +829,10 @@ Partial Public Class DraneNex
     ''' </summary>
     Public Function GetPLCAddrList(ByRef mAddrList As System.Collections.ArrayList) As Short
         Dim objItem As MemAddrClass
-        Dim mAddr As Integer
         Dim retNum As Short
         For Each objItem In SlaveMemList
-            mAddr = objItem.PLCAddr
             retNum = retNum + 1
-            mAddrList.Add(mAddr)
+            mAddrList.Add(objItem.PLCAddr)
         Next
         Return retNum
     End Function
@@ -1204,9 +1200,9 @@ Partial Public Class DraneNex
         lrc = lrc And &HFF
 
         If bRX = True Then
-            m_RxCheckSum = CInt(lrc)
+            m_RxCheckSum = lrc
         Else
-            m_TxCheckSum = CInt(lrc)
+            m_TxCheckSum = lrc
         End If
 
         crc = Hex(lrc).PadLeft(2, "0"c)
@@ -1356,40 +1352,40 @@ Partial Public Class DraneNex
             Case CFCModeTypes.parCFCCodeOnly, CFCModeTypes.parCFCSpecifyBytes
                 ' Both CFC modes send CFCCode as the function code, whatever the function and
                 ' memory type are.
-                Return CType(m_CFCCode, Byte)
+                Return m_CFCCode
             Case Else
                 Select Case m_PLCFunction
                     Case PLCFunctionTypes.DIAGNOSTIC
-                        Return CType(8, Byte)
+                        Return 8
                     Case PLCFunctionTypes.WRITE_SINGLE
                         Select Case m_memType
                             Case MemTypes.OutputCoils_0
-                                Return CType(5, Byte)
+                                Return 5
                             Case MemTypes.HoldingRegisters_4
-                                Return CType(6, Byte)
+                                Return 6
                         End Select
                     Case PLCFunctionTypes.READ
                         Select Case MemType
                             Case MemTypes.OutputCoils_0
-                                Return CType(1, Byte)
+                                Return 1
                             Case MemTypes.InputCoils_1
-                                Return CType(2, Byte)
+                                Return 2
                             Case MemTypes.InputRegisters_3
-                                Return CType(4, Byte)
+                                Return 4
                             Case MemTypes.HoldingRegisters_4
-                                Return CType(3, Byte)
+                                Return 3
                         End Select
                     Case PLCFunctionTypes.WRITE
                         Select Case MemType
                             Case MemTypes.OutputCoils_0
-                                Return CType(15, Byte)
+                                Return 15
                             Case MemTypes.HoldingRegisters_4
-                                Return CType(16, Byte)
+                                Return 16
                         End Select
                 End Select
         End Select
         ' Any function and memory type pair not listed falls back to code 3.
-        Return CType(3, Byte)
+        Return 3
     End Function
     Private Function DecodeStartAddr(ByVal nStartAddr As Integer) As Short
         Dim temp As Short = pConv.Signed16(nStartAddr)
@@ -1645,12 +1641,10 @@ Partial Public Class DraneNex
     Private Function ConvertEnronIndex(ByVal nStartAddr As Short) As Short
         ' Enron addresses 5000 to 8999 each hold a 32-bit value taking two 16-bit slots, so 5003
         ' maps to 5006.
-        Dim temp As Short = CShort(5000 + ((nStartAddr - 5000) * 2))
-        Return temp
+        Return CShort(5000 + ((nStartAddr - 5000) * 2))
     End Function
     Private Function ConvertEnronIndex(ByVal nStartAddr As Integer) As Integer
-        Dim temp As Integer = 5000 + ((nStartAddr - 5000) * 2)
-        Return temp
+        Return 5000 + ((nStartAddr - 5000) * 2)
     End Function
 
     Private Sub CheckException(ByVal bList As ArrayList, ByVal nStart As Integer, ByVal nLen As Integer)
@@ -1895,9 +1889,9 @@ Partial Public Class DraneNex
         End If
         nCount = CheckQueue(pc)
         If nCount > 0 Then
-            ' Only bytes from complete frames are removed. Assigning 0 to m_Busy sets it to False.
+            ' Only bytes from complete frames are removed.
             pc.QueueRemoveBytes(nCount)
-            m_Busy = 0
+            m_Busy = False
         End If
     End Sub
 
@@ -1955,7 +1949,7 @@ Partial Public Class DraneNex
         nCount = CheckQueue(pc)
         If nCount > 0 Then
             pc.QueueRemoveBytes(nCount)
-            m_Busy = 0
+            m_Busy = False
         End If
     End Sub
     Private Sub Clients_CommEvent(ByVal pc As ParCommClient, ByVal strMsg As String) Handles psClient.CommEvent

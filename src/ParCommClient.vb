@@ -126,11 +126,8 @@ Friend Class ParCommClient
         Public Sub AddBytes(ByVal buf() As Byte)
             Try
                 Dim i As Integer
-                Dim UpperBound As Integer
 
-                UpperBound = UBound(buf)
-
-                For i = 0 To UpperBound
+                For i = 0 To UBound(buf)
                     ' When m_posUpper reaches BUFF_LENGTH the assignment throws and the catch
                     ' drops the rest of buf. Bytes copied before that stay queued.
                     m_buf(m_posUpper) = buf(i)
@@ -192,16 +189,11 @@ Friend Class ParCommClient
         End Sub
 
         Public Function StopElapsed() As Integer
-            Dim nEnd As Integer
-            Dim nTime As Integer
-
             Try
-                nEnd = Environment.TickCount
                 ' Environment.TickCount wraps past Int32.MaxValue. Subtraction across the wrap
                 ' overflows under VB's checked arithmetic and returns -1. Before the first
                 ' StartElapsed, m_Start is 0 and the result is the time since system start.
-                nTime = nEnd - m_Start
-                Return nTime
+                Return Environment.TickCount - m_Start
             Catch
                 Return -1
             End Try
@@ -239,8 +231,6 @@ Friend Class ParCommClient
 
     Public Sub StartThread()
         Dim start As ThreadStart = AddressOf StartClient
-        ActiveThread = Nothing
-
         ActiveThread = New Thread(start)
 
         ActiveThread.Start()
@@ -321,7 +311,7 @@ Friend Class ParCommClient
                         ' the bytes gathered so far, so each response starts in an empty queue.
                         ' Example: with Timeout 500, a chunk arriving 600 ms after the last one
                         ' clears the queue first.
-                        If nTime > CInt(Timeout) Then
+                        If nTime > Timeout Then
                             QueueClearAll()
                         End If
 
@@ -531,7 +521,6 @@ Friend Class ParCommClient
 
     Public Sub AcceptConnection(ByVal tl As TcpListener)
         Try
-            m_tcpClient = New ParTCPClient
             m_tcpClient = tl.AcceptTcpClient
             StartThread()
             Connected = True

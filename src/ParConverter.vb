@@ -13,25 +13,19 @@ Friend Class ParConverter
     ''' </summary>
     Public Function GetBytes(ByVal obj As Integer) As Byte()
 
-        Dim bFrame As Byte() = BitConverter.GetBytes(obj)
-
-        Return bFrame
+        Return BitConverter.GetBytes(obj)
 
     End Function
 
     Public Function GetBytes(ByVal obj As Int16) As Byte()
 
-        Dim bFrame As Byte() = BitConverter.GetBytes(obj)
-
-        Return bFrame
+        Return BitConverter.GetBytes(obj)
 
     End Function
 
     Public Function GetBytes(ByVal obj As Single) As Byte()
 
-        Dim bFrame As Byte() = BitConverter.GetBytes(obj)
-
-        Return bFrame
+        Return BitConverter.GetBytes(obj)
 
     End Function
 
@@ -463,7 +457,7 @@ Friend Class ParConverter
         Dim Mask As Integer = 1
 
         ' When BitNo is outside 0 to 31, no value is assigned, so the function returns 0.
-        If CBool(BitNo >= 0 And BitNo <= 31) Then
+        If BitNo >= 0 And BitNo <= 31 Then
             If CBool(Value And (Mask << BitNo)) Then
                 GetBit = 1
             Else
@@ -482,7 +476,7 @@ Friend Class ParConverter
         Dim Bytes() As Byte
         Dim Mask As Byte = 1
 
-        If CBool(BitNo >= 0 And BitNo <= 31) Then
+        If BitNo >= 0 And BitNo <= 31 Then
 
             Bytes = BitConverter.GetBytes(Value)
 
@@ -499,7 +493,7 @@ Friend Class ParConverter
     Public Function GetBit(ByVal Value As Short, ByVal BitNo As Integer) As Integer
         Dim Mask As Short = 1
 
-        If CBool(BitNo >= 0 And BitNo <= 15) Then
+        If BitNo >= 0 And BitNo <= 15 Then
 
             ' For bit 15 the mask is the sign bit, -32768, and the test still holds.
             If CBool(Value And (Mask << (BitNo And 15))) Then
@@ -515,7 +509,7 @@ Friend Class ParConverter
     Public Function GetBit(ByVal Value As Byte, ByVal BitNo As Integer) As Integer
         Dim Mask As Byte = 1
 
-        If CBool(BitNo >= 0 And BitNo <= 7) Then
+        If BitNo >= 0 And BitNo <= 7 Then
 
             If CBool(Value And (Mask << (BitNo And 7))) Then
                 GetBit = 1
@@ -534,7 +528,7 @@ Friend Class ParConverter
         Dim Mask As Integer = 1
 
         ' When BitNo is out of range the result is 0, not Value.
-        If CBool(BitNo >= 0 And BitNo <= 31) Then
+        If BitNo >= 0 And BitNo <= 31 Then
             If Status Then
                 SetBit = Value Or (Mask << BitNo)
             Else
@@ -550,7 +544,7 @@ Friend Class ParConverter
         Dim Index As Integer = BitNo \ 8
         Dim Bytes() As Byte
         Dim Mask As Byte = 1
-        If CBool(BitNo >= 0 And BitNo <= 31) Then
+        If BitNo >= 0 And BitNo <= 31 Then
             Bytes = BitConverter.GetBytes(Value)
 
             If Status Then
@@ -560,16 +554,14 @@ Friend Class ParConverter
             End If
         End If
 
-        Dim S As Single
-        S = BitConverter.ToSingle(Bytes, 0)
-        SetBit = S
+        SetBit = BitConverter.ToSingle(Bytes, 0)
     End Function
 
     Public Function SetBit(ByVal Value As Short, ByVal BitNo As Integer, ByVal Status As Boolean) As Int16
         Dim Mask As Short = 1
 
         ' When BitNo is out of range the result is 0.
-        If CBool(BitNo >= 0 And BitNo <= 15) Then
+        If BitNo >= 0 And BitNo <= 15 Then
             If Status Then
                 SetBit = Value Or (Mask << (BitNo And 15))
             Else
@@ -583,7 +575,7 @@ Friend Class ParConverter
         Dim Mask As Byte = 1
 
         ' When BitNo is out of range the result is 0.
-        If CBool(BitNo >= 0 And BitNo <= 7) Then
+        If BitNo >= 0 And BitNo <= 7 Then
             If Status Then
                 SetBit = Value Or (Mask << (BitNo And 7))
             Else

@@ -99,7 +99,7 @@ Friend Class ParSerial
         TxClear = &H4
     End Enum
 
-    ' Constants for the CrateFile() Win32 API procedure
+    ' Constants for the CreateFile() Win32 API procedure
     Private Const GENERIC_READ As Integer = &H80000000
     Private Const GENERIC_WRITE As Integer = &H40000000
     Private Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
@@ -505,9 +505,7 @@ Friend Class ParSerial
 
 
     Public Function CheckLineStatus() As Integer
-        Dim nStatus As Integer
-        nStatus = Convert.ToInt32(ModemStatus)
-        Return nStatus
+        Return Convert.ToInt32(ModemStatus)
     End Function
 
     ''' <summary>
@@ -639,7 +637,6 @@ Friend Class ParSerial
     ''' </summary>
     Private Sub pSetTimeout()
         Dim CT As COMMTIMEOUTS
-        Dim N As Integer
 
         If mhRS = INVALID_HANDLE_VALUE Then Return
 
@@ -648,7 +645,7 @@ Friend Class ParSerial
         CT.ReadTotalTimeoutConstant = 70   ' // .07sec read timeout (70/1000)
         CT.WriteTotalTimeoutMultiplier = 10
         CT.WriteTotalTimeoutConstant = 100
-        N = SetCommTimeouts(mhRS, CT)
+        SetCommTimeouts(mhRS, CT)
 
     End Sub
 
@@ -810,15 +807,10 @@ Friend Class ParSerial
         End Sub
 
         Public Function GetElapsed() As Integer
-            Dim dtNow As DateTime
-            Dim ts As TimeSpan
-            ts = New TimeSpan
             Dim i As Integer
 
             Try
-                dtNow = Now
-                ts = dtNow.Subtract(dtStart)
-                i = CInt(ts.TotalMilliseconds)
+                i = CInt(Now.Subtract(dtStart).TotalMilliseconds)
             Catch
                 i = -1
             End Try
