@@ -98,7 +98,7 @@ Friend Class ParCommClient
 
     Protected Class ParByteQueue
 
-        ' circular queue
+        ' A queue over a fixed array; RemoveBytes moves what is left back to the start.
         Private m_buf() As Byte
         Private m_posLower As Integer
         Private m_posUpper As Integer
@@ -440,8 +440,7 @@ Friend Class ParCommClient
 
                     m_tcpClient.Connect(IPAddr, IPPort)
 
-                Case CInt(ComTypes.TCP) ' Not currently supported. Probably would handle
-                    ' UDP type operations.
+                Case CInt(ComTypes.TCP) ' AcceptConnection has already opened the socket.
             End Select
         Catch
             Return Err.Number
