@@ -1619,7 +1619,7 @@ Partial Public Class DraneNex
                         Else
                             bOn = pConv.GetBit(arrMsg(nPos + i \ 8), i Mod 8) = 1
                         End If
-                        objItem((nIndex + i) \ 8) = pConv.SetBit(objItem((nIndex + i) \ 8), (nIndex + i) Mod 8, bOn)
+                        objItem.MemType_0((nIndex + i) \ 8) = pConv.SetBit(objItem.MemType_0((nIndex + i) \ 8), (nIndex + i) Mod 8, bOn)
                     Else
                         objItem.MemType_4(nIndex + i) = pConv.GetArrShort(arrMsg, nPos + (2 * i), m_ReverseBytes)
                     End If
